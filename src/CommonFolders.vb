@@ -1,0 +1,39 @@
+''' <summary>
+''' A simple class to help you return the full paths to the various system folders.
+''' </summary>
+Public Class CommonFolders
+
+  Private Declare Function GetDesktopWindow Lib "user32.dll" () As Integer
+
+  ''' <summary>
+  ''' Returns the desired folder.
+  ''' </summary>
+  ''' <param name="CSIDL">CSIDL to return</param>
+  ''' <returns>The requested folder as a <see cref="String">String</see>.</returns>
+  Public Function GetFolder(ByVal CSIDL As CSIDLs) As String
+
+    Dim n As Integer
+    Dim s As String
+    Dim hWnd As Integer
+
+    ' 260 is MAX_PATH, the buffer size SHGetPathFromIDList expects for the path it writes.
+    s = New String(" "c, 260)
+
+    hWnd = GetDesktopWindow
+
+    'return the special folder location
+    If SHGetSpecialFolderLocation(hWnd, CSIDL, n) = 0 Then
+      If SHGetPathFromIDList(n, s) > 0 Then
+        s = s.TrimEnd(Chr(0))
+      End If
+
+      ' The item ID list is allocated by the shell, so it is freed here, and only when the
+      ' location lookup succeeded.
+      CoTaskMemFree(n)
+    End If
+
+    Return s
+
+  End Function
+
+End Class
