@@ -24,7 +24,7 @@ Public Class CommonFolders
     'return the special folder location
     If SHGetSpecialFolderLocation(hWnd, CSIDL, n) = 0 Then
       If SHGetPathFromIDList(n, s) > 0 Then
-        s = s.TrimEnd(Chr(0))
+        s = s.Split(Chr(0))(0)
       End If
 
       ' The item ID list is allocated by the shell, so it is freed here, and only when the
@@ -37,3 +37,13 @@ Public Class CommonFolders
   End Function
 
 End Class
+
+''' <summary>
+''' The system folders that the controls look up, at their Windows CSIDL values.
+''' </summary>
+Public Enum CSIDLs As Integer
+  CSIDL_DESKTOP = 0
+  CSIDL_PERSONAL = 5
+  CSIDL_BITBUCKET = 10
+  CSIDL_DRIVES = 17
+End Enum

@@ -149,7 +149,7 @@ Imports System.IO
         End Get
     End Property
 
-    Default Public Shadows ReadOnly Property Nodes(ByVal Index As Integer) As FolderTreeNode
+    Public Shadows ReadOnly Property Nodes(ByVal Index As Integer) As FolderTreeNode
         Get
             Return CType(MyBase.Nodes(Index), FolderTreeNode)
         End Get
@@ -697,7 +697,7 @@ Imports System.IO
                     System.IO.Directory.Move(PathX & n.Text, PathX & NewLabel)
                     ' Directly under the root folder, the node is updated in place. Elsewhere the
                     ' parent is rebuilt and the renamed node is found again by its text path.
-                    If PathX <> Me(0).FilePath & "\" Then
+                    If PathX <> Me.Nodes(0).FilePath & "\" Then
                         Me.Refresh(n.Parent)
                         Me.SelectNodeFromFullPath(OldPath & NewLabel)
                     Else

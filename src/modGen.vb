@@ -29,14 +29,14 @@ Friend Module modGen
   Private Declare Function GetDateFormat Lib "kernel32" Alias "GetDateFormatA" (ByVal Locale As Integer,
                                                                                ByVal dwFlags As Integer,
                                                                                ByRef lpDate As SYSTEMTIME,
-                                                                               ByVal lpFormat As String,
+                                                                               <MarshalAs(UnmanagedType.LPStr)> ByVal lpFormat As String,
                                                                                ByVal lpDateStr As String,
                                                                                ByVal cchDate As Integer) As Integer
 
   Private Declare Function GetTimeFormat Lib "kernel32" Alias "GetTimeFormatA" (ByVal Locale As Integer,
                                                                                ByVal dwFlags As Integer,
                                                                                ByRef lpTime As SYSTEMTIME,
-                                                                               ByVal lpFormat As String,
+                                                                               <MarshalAs(UnmanagedType.LPStr)> ByVal lpFormat As String,
                                                                                ByVal lpTimeStr As String,
                                                                                ByVal cchTime As Integer) As Integer
 
@@ -53,6 +53,9 @@ Friend Module modGen
   ''' Integer.
   ''' </summary>
   Friend Const MAXDWORD As Double = &HFFFFFFFFL
+  Friend Const MAX_PATH As Integer = 260
+  Friend Const FILE_ATTRIBUTE_HIDDEN As Integer = &H2
+  Friend Const FILE_ATTRIBUTE_DIRECTORY As Integer = &H10
 
   ''' <summary>
   ''' Eight Shorts make 16 bytes, which matches the WORD layout of the Win32 SYSTEMTIME.
