@@ -117,7 +117,7 @@ Public Class FileListSorter
         Set(ByVal Value As Integer)
             _ColumnToSort = Value
             ' The owner's header at this index decides whether the column sorts by number.
-            If _Owner.Item(Value).ColumnType = FileListColumnHeader.ColumnTypes.NumberBased Then
+            If _Owner.Columns(Value).ColumnType = FileListColumnHeader.ColumnTypes.NumberBased Then
                 _Type = ItemTypes.tInt
             Else
                 _Type = ItemTypes.tString
@@ -167,24 +167,35 @@ End Class
 
 Public Class FileListItems
     Inherits ListView.ListViewItemCollection
+    ' Mono gives a collection made with New its own list, so every member works on the owner's.
+    Private _Owner As ListView
     Friend Sub New(ByVal w As ListView)
         MyBase.New(w)
+        _Owner = w
     End Sub
     Public Overloads Sub Remove(ByVal Item As FileListItem)
-        MyBase.Remove(Item)
+        _Owner.Items.Remove(Item)
     End Sub
     Public Overloads Sub RemoveAt(ByVal Index As Integer)
-        MyBase.RemoveAt(Index)
+        _Owner.Items.RemoveAt(Index)
     End Sub
     Public Overloads Sub AddRange(ByVal values() As FileListItem)
-        MyBase.AddRange(values)
+        _Owner.Items.AddRange(values)
     End Sub
     Public Overloads Sub Add(ByVal fli As FileListItem)
-        MyBase.Add(fli)
+        _Owner.Items.Add(fli)
     End Sub
+    Public Shadows ReadOnly Property Count() As Integer
+        Get
+            Return _Owner.Items.Count
+        End Get
+    End Property
+    Public Shadows Function GetEnumerator() As IEnumerator
+        Return _Owner.Items.GetEnumerator()
+    End Function
     Public Overloads Default ReadOnly Property Item(ByVal Index As Integer) As FileListItem
         Get
-            Return CType(MyBase.Item(Index), FileListItem)
+            Return CType(_Owner.Items(Index), FileListItem)
         End Get
     End Property
     ''' <summary>
