@@ -419,7 +419,7 @@ Imports System.IO
             Exit Sub
         End If
         If Not System.IO.Directory.Exists(ThisNode.FilePath) Then
-            MyBase.Nodes.Remove(ThisNode)
+            ThisNode.Remove()
             Exit Sub
         End If
         ' The node is collapsed and cleared, then refilled and given placeholders, and finally
@@ -488,8 +488,10 @@ Imports System.IO
                 Return False
             Else
                 PrNode = MyBase.Nodes(0)
-                RootDir = 1
-                PN = PathParts(0) & "\"
+                ' The walk starts at the first part below the root folder, which is the second
+                ' part for a drive root.
+                RootDir = m_RootFolder.TrimEnd("\"c).Split("\"c).Length
+                PN = String.Join("\", PathParts, 0, RootDir) & "\"
             End If
         End If
 

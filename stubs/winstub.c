@@ -169,7 +169,10 @@ int SetErrorMode(int mode)
 /* ---- kernel32: finding files ---- */
 
 #define MAX_FINDS 64
-static struct { DIR *dir; char folder[PATH_MAX]; char pattern[260]; } finds[MAX_FINDS];
+static struct { struct dirent **names; int count, next; char folder[PATH_MAX]; char pattern[260]; } finds[MAX_FINDS];
+
+/* NTFS lists a folder in name order, without regard to case. */
+static int by_name(const struct dirent **a, const struct dirent **b) { return strcasecmp((*a)->d_name, (*b)->d_name); }
 
 static FILETIME to_filetime(struct timespec t)
 {
@@ -180,8 +183,8 @@ static FILETIME to_filetime(struct timespec t)
 /* Fills data with the next entry that matches the handle's pattern; 0 when there is none. */
 static int next_match(int h, WIN32_FIND_DATA *data)
 {
-    struct dirent *e;
-    while ((e = readdir(finds[h].dir))) {
+    while (finds[h].next < finds[h].count) {
+        struct dirent *e = finds[h].names[finds[h].next++];
         if (strcmp(finds[h].pattern, "*.*") != 0 && fnmatch(finds[h].pattern, e->d_name, FNM_CASEFOLD) != 0)
             continue;
         char path[PATH_MAX * 2];
@@ -205,9 +208,10 @@ static int next_match(int h, WIN32_FIND_DATA *data)
 
 int FindClose(int h)
 {
-    if (h <= 0 || h >= MAX_FINDS || !finds[h].dir) return 0;
-    closedir(finds[h].dir);
-    finds[h].dir = NULL;
+    if (h <= 0 || h >= MAX_FINDS || !finds[h].names) return 0;
+    while (finds[h].count > 0) free(finds[h].names[--finds[h].count]);
+    free(finds[h].names);
+    finds[h].names = NULL;
     return 1;
 }
 
@@ -215,7 +219,7 @@ int FindFirstFileA(const char *spec, WIN32_FIND_DATA *data)
 {
     char buf[PATH_MAX];
     int h = 1;
-    while (h < MAX_FINDS && finds[h].dir) h++;
+    while (h < MAX_FINDS && finds[h].names) h++;
     if (!spec || h == MAX_FINDS) return -1;
     const char *path = unix_path(spec, buf), *slash = strrchr(path, '/');
     if (slash) {
@@ -223,14 +227,15 @@ int FindFirstFileA(const char *spec, WIN32_FIND_DATA *data)
         if (!finds[h].folder[0]) strcpy(finds[h].folder, "/");
     } else strcpy(finds[h].folder, ".");
     snprintf(finds[h].pattern, sizeof finds[h].pattern, "%s", slash ? slash + 1 : path);
-    if (!(finds[h].dir = opendir(finds[h].folder))) return -1;
+    finds[h].next = 0;
+    if ((finds[h].count = scandir(finds[h].folder, &finds[h].names, NULL, by_name)) < 0) return -1;
     if (!next_match(h, data)) { FindClose(h); return -1; }
     return h;
 }
 
 int FindNextFileA(int h, WIN32_FIND_DATA *data)
 {
-    if (h <= 0 || h >= MAX_FINDS || !finds[h].dir) return 0;
+    if (h <= 0 || h >= MAX_FINDS || !finds[h].names) return 0;
     return next_match(h, data);
 }
 
