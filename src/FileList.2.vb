@@ -833,7 +833,7 @@ Public Class FileList
                             ' 64-bit size from the two halves, rounded up to KB. High 1 and
                             ' low 0 gives 4,294,967,296 bytes, which is 4,194,304 KB. The
                             ' "##0" format shows an empty file as "0 KB".
-                            nBytes = Math.Ceiling((lpFileData.nFileSizeHigh * 4294967296.0 + lpFileData.nFileSizeLow) / 1024)
+                            nBytes = Math.Ceiling((lpFileData.nFileSizeHigh * 4294967296.0 + (lpFileData.nFileSizeLow And &HFFFFFFFFL)) / 1024)
 
                             sFileSize = nBytes.ToString("###,###,###,##0") + " KB"
                             sDateTime = GetFileDateTimeStr(lpFileData.ftLastWriteTime)
@@ -1200,7 +1200,8 @@ Public Class FileList
                     Directory.Move(sOldPath, sNewPath)
                 End If
 
-                ' Later activations and renames use the new path.
+                ' Later activations and renames use the new path, a folder's with its trailing "\".
+                If fi.Type = FileListItem.ItemTypes.Folder Then sNewPath &= "\"
                 fi.m_FullName = sNewPath
                 RaiseEvent ItemRenamed(Me, fi, sOldPath)
             Catch

@@ -167,6 +167,7 @@ End Class
 
 Public Class FileListItems
     Inherits ListView.ListViewItemCollection
+    Implements IEnumerable
     ' Mono gives a collection made with New its own list, so every member works on the owner's.
     Private _Owner As ListView
     Friend Sub New(ByVal w As ListView)
@@ -190,7 +191,7 @@ Public Class FileListItems
             Return _Owner.Items.Count
         End Get
     End Property
-    Public Shadows Function GetEnumerator() As IEnumerator
+    Public Shadows Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
         Return _Owner.Items.GetEnumerator()
     End Function
     Public Overloads Default ReadOnly Property Item(ByVal Index As Integer) As FileListItem
@@ -251,8 +252,8 @@ Public Class FileListItem
 
     Public ReadOnly Property DateModified() As String
         Get
-            ' The third column must exist.
-            Return SubItems(2).Text
+            ' The fourth column must exist.
+            Return SubItems(3).Text
         End Get
     End Property
 

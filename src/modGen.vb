@@ -78,7 +78,7 @@ Friend Module modGen
     Public ftLastWriteTime As FILETIME
     ''' <summary>
     ''' The 64-bit size is High * 2^32 + Low. Because Low is an Integer, a low part of 2^31 or more
-    ''' reads as negative.
+    ''' reads as negative, so it is masked with &amp;HFFFFFFFF before use.
     ''' </summary>
     Public nFileSizeHigh As Integer
     Public nFileSizeLow As Integer
