@@ -77,6 +77,16 @@ static int list_drives(char *letters)
     return n;
 }
 
+/* Puts the drive entry of a root such as "C:\" into name ("C:"); 0 when no such folder is there. */
+static int drive_entry(const char *root, char *name, struct stat *st)
+{
+    if (!root || !isalpha((unsigned char)root[0]) || root[1] != ':') return 0;
+    name[0] = toupper((unsigned char)root[0]);
+    name[1] = ':';
+    name[2] = 0;
+    return stat(name, st) == 0 && S_ISDIR(st->st_mode);
+}
+
 static void copy_out(char *dst, int size, const char *src)
 {
     if (dst && size > 0) snprintf(dst, size, "%s", src);
@@ -100,9 +110,8 @@ int GetLogicalDriveStringsA(int length, char *buffer)
 int GetDriveTypeA(const char *root)
 {
     struct stat st;
-    char name[3] = {root ? root[0] : 0, ':', 0};
-    if (!root || root[1] != ':') return 1;
-    return stat(name, &st) == 0 && S_ISDIR(st.st_mode) ? 3 : 1;
+    char name[3];
+    return drive_entry(root, name, &st) ? 3 : 1;
 }
 
 /* The type of the file system mounted at the longest mount point holding the folder. */
@@ -127,8 +136,8 @@ int GetVolumeInformationA(const char *root, char *label, int label_size, int32_t
                           int32_t *flags, char *file_system, int file_system_size)
 {
     struct stat st;
-    char name[3] = {root ? toupper((unsigned char)root[0]) : 0, ':', 0};
-    if (!root || root[1] != ':' || !isalpha((unsigned char)root[0]) || stat(name, &st) != 0) return 0;
+    char name[3];
+    if (!drive_entry(root, name, &st)) return 0;
     copy_out(label, label_size, labels[name[0] - 'A']);
     if (serial) *serial = (int32_t)(((uint32_t)st.st_dev << 16) ^ (uint32_t)st.st_ino);
     if (max_length) *max_length = 255;
@@ -152,8 +161,8 @@ int GetDiskFreeSpaceExA(const char *folder, uint64_t *available, uint64_t *total
 int SetVolumeLabelA(const char *root, const char *label)
 {
     struct stat st;
-    char name[3] = {root ? toupper((unsigned char)root[0]) : 0, ':', 0};
-    if (!root || !isalpha((unsigned char)root[0]) || stat(name, &st) != 0) return 0;
+    char name[3];
+    if (!drive_entry(root, name, &st)) return 0;
     if (label && strlen(label) > 32) return 0;
     snprintf(labels[name[0] - 'A'], sizeof labels[0], "%s", label ? label : "");
     return 1;
@@ -342,17 +351,16 @@ intptr_t SHGetFileInfoA(const char *item, int attributes, SHFILEINFO *info, int 
         while (len > 1 && (item[len - 1] == '\\' || item[len - 1] == '/')) len--;
         const char *last = item + len;
         while (last > item && last[-1] != '\\' && last[-1] != '/') last--;
+        snprintf(display, sizeof display, "%.*s", (int)(item + len - last), last);
         if (is_drive_root(item)) {
             const char *label = labels[toupper((unsigned char)item[0]) - 'A'];
             snprintf(display, sizeof display, "%s (%c:)", *label ? label : "Local Disk", toupper((unsigned char)item[0]));
             strcpy(type, "Local Disk");
             icon = ICON_DRIVE;
         } else if (folder) {
-            snprintf(display, sizeof display, "%.*s", (int)(item + len - last), last);
             strcpy(type, "File Folder");
             icon = flags & SHGFI_OPENICON ? ICON_FOLDER_OPEN : ICON_FOLDER;
         } else {
-            snprintf(display, sizeof display, "%.*s", (int)(item + len - last), last);
             const char *dot = strrchr(display, '.');
             if (dot && dot[1]) {
                 snprintf(type, sizeof type, "%s File", dot + 1);
