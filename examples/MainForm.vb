@@ -19,6 +19,11 @@ Public Class MainForm
         List.ShowFolders = True
         Controls.Add(List)
         Controls.Add(Tree)
+    End Sub
+
+    ' Linked once the form loads: under Mono, a list filled before its form shows has no header.
+    Protected Overrides Sub OnLoad(ByVal e As EventArgs)
+        MyBase.OnLoad(e)
         Tree.SelectNodeFromFilePath("C:\")
         List.FolderTree = Tree
     End Sub

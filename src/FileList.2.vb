@@ -193,29 +193,30 @@ Public Class FileList
 
     ''' <summary>
     ''' The path must exist as a folder or a file. Any other path reaches FileInfo.Length, which
-    ''' throws. The date is stored as the FILETIME number in text form.
+    ''' throws. The date is the last write time, in the same form as the listed items' dates.
     ''' </summary>
     Public Function CreateItem(ByVal FullFileName As String) As FileListItem
         Dim fileSize As String
         Dim eType As FileListItem.ItemTypes
-        Dim mTime As String
+        Dim mTime As Long
 
         ' Determine Type
         If Directory.Exists(FullFileName) Then
             Dim di As New DirectoryInfo(FullFileName)
             fileSize = ""
-            mTime = di.LastWriteTime.ToFileTime.ToString
+            mTime = di.LastWriteTime.ToFileTime
             eType = FileListItem.ItemTypes.Folder
         Else
             Dim fi As New FileInfo(FullFileName)
             ' Rounds up to whole KB, so 1500 bytes becomes 2 and shows as "2 KB".
             Dim nBytes As Double = Math.Ceiling((fi.Length) / 1024)
             fileSize = nBytes.ToString("###,###,###,###") + " KB"
-            mTime = fi.LastWriteTime.ToFileTime.ToString
+            mTime = fi.LastWriteTime.ToFileTime
             eType = FileListItem.ItemTypes.File
         End If
 
-        Return CreateItem(FullFileName, fileSize, mTime, eType)
+        Dim ft As New Runtime.InteropServices.FILETIME With {.dwLowDateTime = CInt(mTime << 32 >> 32), .dwHighDateTime = CInt(mTime >> 32)}
+        Return CreateItem(FullFileName, fileSize, GetFileDateTimeStr(ft), eType)
     End Function
 
     Public Function CreateItem(ByVal FullFileName As String, ByVal sFileSize As String, ByVal sModifiedDate As String, ByVal eType As FileListItem.ItemTypes) As FileListItem
@@ -1132,6 +1133,7 @@ Public Class FileList
     Protected Overrides Sub OnItemActivate(ByVal e As System.EventArgs)
         Dim fi As FileListItem
         fi = Me.SelectedItem
+        If fi Is Nothing Then Exit Sub
 
 
         Select Case fi.Type

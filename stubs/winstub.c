@@ -343,7 +343,13 @@ intptr_t SHGetFileInfoA(const char *item, int attributes, SHFILEINFO *info, int 
         strcpy(type, k == 3 ? "System Folder" : "File Folder");
         icon = ICON_DESKTOP + k;
     } else {
-        if (!item || !*item) return flags & SHGFI_SYSICONINDEX ? IMAGE_LIST : 0;
+        if (!item || !*item) {
+            /* Mono gives "" for the System folder, whose icon GetFolderIconIndex asks for;
+               Windows gives that folder the folder icon. */
+            if (!(flags & SHGFI_SYSICONINDEX)) return 0;
+            info->icon_index = flags & SHGFI_OPENICON ? ICON_FOLDER_OPEN : ICON_FOLDER;
+            return IMAGE_LIST;
+        }
         const char *path = unix_path(item, buf);
         int exists = stat(path, &st) == 0, folder = exists ? S_ISDIR(st.st_mode) : (attributes & 0x10);
         if (!exists && !(flags & SHGFI_USEFILEATTRIBUTES)) return 0;

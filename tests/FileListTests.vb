@@ -9,7 +9,7 @@ Public Class FileListTests
         End Sub
         Public Sub Activate(ByVal text As String)
             SelectedIndices.Clear()
-            Items.Cast(Of FileListItem)().First(Function(i) i.Text = text).Selected = True
+            If text IsNot Nothing Then Items.Cast(Of FileListItem)().First(Function(i) i.Text = text).Selected = True
             OnItemActivate(EventArgs.Empty)
         End Sub
         ''' <summary>Edits a label as the ListView does: an accepted label becomes the text.</summary>
@@ -48,6 +48,7 @@ Public Class FileListTests
         list.ShowFolders = True
         Assert.That(Names(list), [Is].EqualTo({"..", "a.txt", "b.log", "c.bin", "empty", "sub"}))
         Assert.That(list.Items("C:\data\sub\").SubItems(2).Text, [Is].EqualTo("File Folder"))
+        Assert.That(list.Items(0).SubItems(2).Text, [Is].EqualTo("Parent Folder"))
         list.Folder = ""
         Assert.That(Names(list), [Is].EqualTo({"Local Disk (C:)"}))
         Assert.That(list.Items(0).Type, [Is].EqualTo(FileListItem.ItemTypes.Drive))
@@ -152,6 +153,7 @@ Public Class FileListTests
         list.Activate("sub")
         list.Activate("x.txt")
         list.Activate("..")
+        list.Activate(Nothing)
         Assert.That(list.Folder, [Is].EqualTo("C:\data"))
         Assert.That(changed, [Is].EqualTo({"C:\", "C:\data\", "C:\data\sub\", "C:\data"}))
         Assert.That(activated, [Is].EqualTo({"C:\data\sub\x.txt"}))
@@ -209,6 +211,8 @@ Public Class FileListTests
     <Test>
     Public Sub CreatesItemsAndSelectsThemByIndexAndName()
         Dim list = OnForm(New FileList())
+        list.Folder = "C:\data"
+        Dim listedDate As String = list.Items("C:\data\a.txt").DateModified
         list.OwnerPopulated = True
         list.Items.Add(list.CreateItem("C:\data\a.txt"))
         list.Items.Add(list.CreateItem("C:\data\sub"))
@@ -219,6 +223,7 @@ Public Class FileListTests
         Dim a As FileListItem = list.Items("c:\DATA\a.txt")
         Assert.That({a.Name, a.Extension, a.ParentDir, a.FullName}, [Is].EqualTo({"a.txt", ".txt", "C:\data", "C:\data\a.txt"}))
         Assert.That(a.Size, [Is].EqualTo(1500))
+        Assert.That(a.DateModified, [Is].EqualTo(listedDate))
         Dim folder As FileListItem = list.Items(1)
         Assert.That({folder.Name, folder.Extension, folder.ParentDir, folder.FullName}, [Is].EqualTo({"sub", "", "C:\data", "C:\data\sub\"}))
         Assert.That(folder.Size, [Is].EqualTo(0))
