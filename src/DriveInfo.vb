@@ -219,7 +219,6 @@ Public Class DriveInfo
       OldMode = SetErrorMode(SEM_FAILCRITICALERRORS)
       Ret = GetVolumeInformation(m_Drive & ":\", VolName, Len(VolName), SerialNum, MaxLen, Flags, sFileSystem, Len(sFileSystem))
       SetErrorMode(OldMode)
-      SetErrorMode(0)
 
       ' When the read fails, the label, serial, file system and space values from the last
       ' successful read stay in place.

@@ -210,7 +210,7 @@ Public Class FileList
             Dim fi As New FileInfo(FullFileName)
             ' Rounds up to whole KB, so 1500 bytes becomes 2 and shows as "2 KB".
             Dim nBytes As Double = Math.Ceiling((fi.Length) / 1024)
-            fileSize = nBytes.ToString("###,###,###,###") + " KB"
+            fileSize = nBytes.ToString("###,###,###,##0") + " KB"
             mTime = fi.LastWriteTime.ToFileTime
             eType = FileListItem.ItemTypes.File
         End If
@@ -838,7 +838,7 @@ Public Class FileList
 
                             sFileSize = nBytes.ToString("###,###,###,##0") + " KB"
                             sDateTime = GetFileDateTimeStr(lpFileData.ftLastWriteTime)
-                            fi = New FileListItem(sFile, sEnum & sFile, sDateTime, FileListItem.ItemTypes.File, iIconIndex)
+                            fi = New FileListItem(sFile, sEnum & lpFileData.cFileName.Trim, sDateTime, FileListItem.ItemTypes.File, iIconIndex)
 
 
                             fi.SubItems.Add(sFileSize) ' file size
@@ -874,7 +874,7 @@ Public Class FileList
                         sFileSize = ""
 
                         sDateTime = GetFileDateTimeStr(lpFileData.ftLastWriteTime)
-                        fi = New FileListItem(sFile, sEnum & sFile, sDateTime, FileListItem.ItemTypes.Folder, iIconIndex)
+                        fi = New FileListItem(sFile, sEnum & lpFileData.cFileName.Trim, sDateTime, FileListItem.ItemTypes.Folder, iIconIndex)
                         fi.SubItems.Add(sFileSize) ' file size
                         fi.SubItems.Add(sFileType) ' file type
                         fi.SubItems.Add(sDateTime) ' Modified date
@@ -907,14 +907,18 @@ Public Class FileList
 
     ''' <summary>
     ''' Runs on the UI thread. DoEvents after each item keeps the control responsive, and
-    ''' _AbortUpdate is checked on every pass.
+    ''' _AbortUpdate is checked on every pass. A pass started from DoEvents, for a new listing, runs
+    ''' to its end and then sets _AbortUpdate, so the pass it interrupted stops.
     ''' </summary>
     Private Sub UpdateItemsInt()
         Dim sfi As SHFILEINFO
+        Dim bInterrupted As Boolean = _ThreadBusy
+        _ThreadBusy = True
 
         For Each fi As FileListItem In Items
             If _AbortUpdate Then
-                _ThreadBusy = False
+                _ThreadBusy = bInterrupted
+                _AbortUpdate = bInterrupted
                 Exit Sub
             End If
             If fi Is Nothing Then Exit For
@@ -939,7 +943,8 @@ Public Class FileList
             Application.DoEvents()
         Next
 
-        _ThreadBusy = False
+        _ThreadBusy = bInterrupted
+        _AbortUpdate = bInterrupted
         RaiseEvent FileListReady()
     End Sub
 
@@ -957,9 +962,9 @@ Public Class FileList
 #Region " FileList: Events "
 
     Private Sub TV_AfterSelect(ByVal sender As Object, ByVal e As AfterSelectEventArgs) Handles TV.AfterSelect
-        ' The "my computer" node, compared without case, becomes " ", which the Folder setter
-        ' trims to empty and so lists drives.
-        If e.Node.FilePath.ToLower <> "my computer" Then
+        ' The My Computer node, known by its type, becomes " ", which the Folder setter trims to
+        ' empty and so lists drives.
+        If e.Node.Type <> FolderTree.NodeTypes.MyComputer Then
             Me.Folder = e.Node.FilePath
         Else
             Me.Folder = " "

@@ -346,8 +346,8 @@ Imports System.IO
         ' The PIDL must be freed only after both SHGetFileInfo calls have used it.
         CoTaskMemFree(SpecialPIDL)
         ' Virtual folders such as My Computer have no file-system path, so the buffer comes back
-        ' blank and the display name becomes the node's FilePath. The lookup by "My Computer" in
-        ' SelectNodeFromFilePath and the Text check in OnBeforeExpand depend on this.
+        ' blank and the display name becomes the node's FilePath. The Text check in OnBeforeExpand
+        ' depends on this.
         If FilePath = "" Then FilePath = SHFI.szDisplayName
 
         Return New FolderTreeNode(SHFI.szDisplayName, FilePath, _
@@ -413,8 +413,9 @@ Imports System.IO
         Dim cn As FolderTreeNode
         Dim WasExpanded As Boolean
         ' The desktop and My Computer cannot be refilled by folder enumeration, so the whole tree
-        ' is rebuilt.
-        If ThisNode.Type = NodeTypes.MyComputer Or ThisNode.Type = NodeTypes.Desktop Then
+        ' is rebuilt. The desktop root is typed Folder, so it is known by its place.
+        If ThisNode.Type = NodeTypes.MyComputer Or ThisNode.Type = NodeTypes.Desktop Or _
+            (ThisNode Is MyBase.Nodes(0) And m_RootFolder = "desktop") Then
             UpdateFolderTree()
             Exit Sub
         End If
@@ -474,8 +475,10 @@ Imports System.IO
 
         PathParts = FilePathX.Split("\"c)
         If m_RootFolder.ToLower() = "desktop" Then
-            PrNode = System.Windows.Forms.TreeNode.FromHandle(Me, _
-                                    NodeFromFilePath(MyBase.Nodes(0), "My Computer"))
+            ' My Computer is found by its type, as its display name differs by language.
+            For Each PrNode In MyBase.Nodes(0).Nodes
+                If CType(PrNode, FolderTreeNode).Type = NodeTypes.MyComputer Then Exit For
+            Next
 
         ElseIf m_RootFolder.ToLower() = "my computer" Then
             PrNode = MyBase.Nodes(0)
@@ -683,7 +686,8 @@ Imports System.IO
     ''' <summary>
     ''' OldPath is the text path of the parent including its trailing "\". For example, "Desktop\My
     ''' Computer\Data (C:)\Old" gives "Desktop\My Computer\Data (C:)\", to which the new label is
-    ''' appended for reselection. The move uses n.Text as the current name on disk.
+    ''' appended for reselection. The move takes the current name on disk from n.FilePath, as the
+    ''' text may be a display name.
     ''' </summary>
     Private Function RenameItem(ByRef n As FolderTreeNode, ByVal NewLabel As String) As Boolean
         Dim bFailed As Boolean
@@ -696,12 +700,14 @@ Imports System.IO
                 Try
                     PathX = New DirectoryInfo(n.FilePath).Parent.FullName
                     If Not PathX.EndsWith("\") Then PathX &= "\"
-                    System.IO.Directory.Move(PathX & n.Text, PathX & NewLabel)
+                    System.IO.Directory.Move(PathX & NameFromPath(n.FilePath), PathX & NewLabel)
                     ' Directly under the root folder, the node is updated in place. Elsewhere the
-                    ' parent is rebuilt and the renamed node is found again by its text path.
+                    ' parent is rebuilt and the renamed node is found again by its text path, and
+                    ' handed back in n.
                     If PathX <> Me.Nodes(0).FilePath & "\" Then
                         Me.Refresh(n.Parent)
                         Me.SelectNodeFromFullPath(OldPath & NewLabel)
+                        n = Me.SelectedNode
                     Else
                         n.Text = NewLabel
                         n.m_FilePath = PathX & NewLabel
@@ -714,7 +720,7 @@ Imports System.IO
                 Try
                     PathX = New FileInfo(n.FilePath).DirectoryName
                     If Not PathX.EndsWith("\") Then PathX &= "\"
-                    System.IO.File.Move(PathX & n.Text, PathX & NewLabel)
+                    System.IO.File.Move(PathX & NameFromPath(n.FilePath), PathX & NewLabel)
                     n.Text = NewLabel
                     n.m_FilePath = PathX & NewLabel
                     Me.SelectNodeFromFullPath(OldPath & NewLabel)

@@ -141,6 +141,8 @@ Public Class FolderTreeTests
         tree.UpdateNode(made)
         Assert.That(made.Text, [Is].EqualTo("sub"))
         Assert.That(tree.CreateNode(CSIDLs.CSIDL_PERSONAL, FolderTree.NodeTypes.SystemFolder).FilePath, [Is].EqualTo("C:\My Documents"))
+        tree.Refresh(tree.Nodes(0))
+        Assert.That(Texts(tree.Nodes(0).Nodes), [Is].EqualTo({"My Documents", "My Computer", "Recycle Bin", "Projects"}), "the desktop keeps its virtual folders")
     End Sub
 
     <Test>
