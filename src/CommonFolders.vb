@@ -16,8 +16,8 @@ Public Class CommonFolders
     Dim s As String
     Dim hWnd As Integer
 
-    ' 260 is MAX_PATH, the buffer size SHGetPathFromIDList expects for the path it writes.
-    s = New String(" "c, 260)
+    ' MAX_PATH is the buffer size SHGetPathFromIDList expects for the path it writes.
+    s = New String(" "c, MAX_PATH)
 
     hWnd = GetDesktopWindow
 

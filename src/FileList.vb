@@ -57,10 +57,9 @@ Public Class FileList
     Private _Excluded() As String
 
     ''' <summary>
-    ''' Equals &amp;H4000 Or &amp;H200 Or &amp;H400, the same flags CreateItem builds but
-    ''' without the m_IconSize bit.
+    ''' The same flags CreateItem builds, but without the m_IconSize bit.
     ''' </summary>
-    Private Const m_flags As Integer = 17920
+    Private Const m_flags As Integer = SHGFI_SYSICONINDEX Or SHGFI_DISPLAYNAME Or SHGFI_TYPENAME
     Private m_IncludeSystemFolders As Boolean = True
     Private m_IconSize As Integer = 1
     Private m_bShowSystem As Boolean = True
@@ -116,13 +115,13 @@ Public Class FileList
 
         Dim sFilePath As String
         sFilePath = ""
-        ' With &H4000 and an empty path, the return value is the system image list handle. &H1
-        ' asks for the small list.
-        r = SHGetFileInfo(sFilePath, 0, sfi, 352, &H4001)
+        ' With SHGFI_SYSICONINDEX and an empty path, the return value is the system image list
+        ' handle. SHGFI_SMALLICON asks for the small list.
+        r = SHGetFileInfo(sFilePath, 0, sfi, 352, SHGFI_SYSICONINDEX Or SHGFI_SMALLICON)
 
         ' ListView 
         sFilePath = ""
-        r1 = SHGetFileInfo(sFilePath, 0, sfi, 352, &H4000)
+        r1 = SHGetFileInfo(sFilePath, 0, sfi, 352, SHGFI_SYSICONINDEX)
 
         ' Set the small image list to have small icons
         SendMessage(Me.Handle.ToInt32, LVM_SETIMAGELIST, LVSIL_SMALL, r)
@@ -221,7 +220,7 @@ Public Class FileList
 
     Public Function CreateItem(ByVal FullFileName As String, ByVal sFileSize As String, ByVal sModifiedDate As String, ByVal eType As FileListItem.ItemTypes) As FileListItem
         ' Create the FileListIteml
-        Dim nFlags As Integer = &H4000 Or m_IconSize Or &H200 Or &H400
+        Dim nFlags As Integer = SHGFI_SYSICONINDEX Or m_IconSize Or SHGFI_DISPLAYNAME Or SHGFI_TYPENAME
 
         Dim sFileName As String
         ' Text after the last backslash, used only when the shell gives no display name. For
@@ -234,7 +233,7 @@ Public Class FileList
         ' this happens if user is running IE 4.0 and Windows '95
         ' So, try again.
         If SHGetFileInfo(FullFileName, 0, sfi, 352, nFlags) = 0 Then
-            nFlags = nFlags Or &H10
+            nFlags = nFlags Or SHGFI_USEFILEATTRIBUTES
             SHGetFileInfo(FullFileName, 0, sfi, 352, nFlags)
         End If
 
@@ -254,11 +253,12 @@ Public Class FileList
     End Function
 
     ''' <summary>
-    ''' The caller's text is kept as the item text. There is no retry with &amp;H10 here.
+    ''' The caller's text is kept as the item text. There is no retry with
+    ''' SHGFI_USEFILEATTRIBUTES here.
     ''' </summary>
     Public Function CreateItem(ByVal ItemText As String, ByVal FullFileName As String, ByVal sFileSize As String, ByVal sModifiedDate As String, ByVal eType As FileListItem.ItemTypes) As FileListItem
         ' Create the FileListIteml
-        Dim nFlags As Integer = &H4000 Or m_IconSize Or &H200 Or &H400
+        Dim nFlags As Integer = SHGFI_SYSICONINDEX Or m_IconSize Or SHGFI_DISPLAYNAME Or SHGFI_TYPENAME
 
         Dim sfi As SHFILEINFO
 
@@ -796,9 +796,9 @@ Public Class FileList
                 nCount += 1
                 ' Names starting with "." are skipped, which drops "." and ".." as well as any
                 ' other dot-names.
-                If (lpFileData.dwFileAttributes And 2) <> nNotVille AndAlso _
+                If (lpFileData.dwFileAttributes And FILE_ATTRIBUTE_HIDDEN) <> nNotVille AndAlso _
                     (lpFileData.dwFileAttributes And 4) <> i AndAlso Not lpFileData.cFileName.StartsWith(".") Then
-                    If (lpFileData.dwFileAttributes And &H10) <> &H10 Then
+                    If (lpFileData.dwFileAttributes And FILE_ATTRIBUTE_DIRECTORY) <> FILE_ATTRIBUTE_DIRECTORY Then
 
                         sFile = lpFileData.cFileName.Trim
 
@@ -820,7 +820,7 @@ Public Class FileList
                             ' entry found, including skipped ones.
                             If nCount <= _VisibleCount Then
                                 If SHGetFileInfo(sEnum & sFile, 0, sfi, 352, m_flags) = 0 Then
-                                    SHGetFileInfo(sEnum & sFile, 0, sfi, 352, m_flags Or &H10)
+                                    SHGetFileInfo(sEnum & sFile, 0, sfi, 352, m_flags Or SHGFI_USEFILEATTRIBUTES)
                                 End If
 
                                 If sFile <> sfi.szDisplayName AndAlso Not sfi.szDisplayName.Trim = "" Then
@@ -860,7 +860,7 @@ Public Class FileList
 
                         If nCount <= _VisibleCount Then
                             If SHGetFileInfo(sEnum & sFile, 0, sfi, 352, m_flags) = 0 Then
-                                SHGetFileInfo(sEnum & sFile, 0, sfi, 352, m_flags Or &H10)
+                                SHGetFileInfo(sEnum & sFile, 0, sfi, 352, m_flags Or SHGFI_USEFILEATTRIBUTES)
                             End If
 
                             If sFile <> sfi.szDisplayName AndAlso sFile <> ".." AndAlso Not sfi.szDisplayName.Trim = "" Then

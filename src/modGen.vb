@@ -251,7 +251,7 @@ Friend Module modGen
     Dim Ico As Icon = Icon.FromHandle(hIcon)
     ' The 16 passed as width and height requests a 16x16 icon. The copy is made before DestroyIcon
     ' releases the extracted handle, which Icon.FromHandle does not own.
-    GetShellIcon = New Icon(Ico, SHGFI_USEFILEATTRIBUTES, SHGFI_USEFILEATTRIBUTES)
+    GetShellIcon = New Icon(Ico, 16, 16)
 
     DestroyIcon(hIcon)
 
