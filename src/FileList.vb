@@ -107,7 +107,7 @@ Public Class FileList
     ''' SHGetFileInfo can be used directly as an ImageIndex. Reading Me.Handle creates the
     ''' window handle if it does not exist yet.
     ''' </summary>
-    Private Sub SetImageList1()
+    Private Sub SetSystemImageLists()
         Dim ir, ir1 As Integer
         Dim r As Integer = 0
         Dim r1 As Integer = 0
@@ -183,7 +183,7 @@ Public Class FileList
         ' SubItems(2), and RemoveColumnAt refuses indexes 0 to 3.
         MyBase.Columns.AddRange(New ColumnHeader() {ColumnHeader1, ColumnHeader2, ColumnHeader3, ColumnHeader4})
 
-        SetImageList1()
+        SetSystemImageLists()
     End Sub
 
 #Region " FileList: Inner Methods "
@@ -485,17 +485,17 @@ Public Class FileList
     End Property
 
 
-    Private _FirstColumnBackColor1 As Color = Color.WhiteSmoke
+    Private _FileNameBackColor As Color = Color.WhiteSmoke
     <System.ComponentModel.Category("FileList")> _
     Public Property FileNameBackColor() As Color
         Get
-            Return _FirstColumnBackColor1
+            Return _FileNameBackColor
         End Get
         Set(ByVal Value As Color)
-            If Value.Name = _FirstColumnBackColor1.Name Then
+            If Value.Name = _FileNameBackColor.Name Then
                 Exit Property
             End If
-            _FirstColumnBackColor1 = Value
+            _FileNameBackColor = Value
             UpdateFileList()
         End Set
     End Property
@@ -568,7 +568,6 @@ Public Class FileList
     Public ReadOnly Property SelectedItem() As FileListItem
         Get
             Dim fi As FileListItem
-            Dim ff As String = ""
             If MyBase.SelectedItems.Count > 0 Then
                 Return DirectCast(MyBase.SelectedItems(0), FileListItem)
             End If
@@ -745,16 +744,16 @@ Public Class FileList
 
         Dim sFileSize As String
         Dim nBytes As Double
-        Dim nNotVille As Integer = 2
-        Dim i As Integer = 4
+        Dim lNoHidden As Integer = FILE_ATTRIBUTE_HIDDEN
+        Dim lNoSystem As Integer = 4
 
         ' Hidden (2) and system (4) bits. A masked value is 0 or the bit itself and never -1,
         ' so -1 lets every item through. Otherwise items carrying the bit are skipped.
-        If m_bShowHidden Then nNotVille = -1
-        If m_bShowSystem Then i = -1
+        If m_bShowHidden Then lNoHidden = -1
+        If m_bShowSystem Then lNoSystem = -1
 
         Dim fi As FileListItem
-        Dim bRecursive As Boolean
+        Dim bSorterDetached As Boolean
         Dim lpFileData As WIN32_FIND_DATA
         ' FindFirstFile returns -1 on failure, which the hSearch > 0 test excludes.
         Dim hSearch As Integer = FindFirstFile(sEnum & "*.*", lpFileData)
@@ -779,7 +778,7 @@ Public Class FileList
         ' The sorter is detached while adding, so the list is not re-sorted on every insert.
         ' It is put back at the end.
         If Not Me.ListViewItemSorter Is Nothing Then
-            bRecursive = True
+            bSorterDetached = True
             Me.ListViewItemSorter = Nothing
         End If
 
@@ -796,8 +795,8 @@ Public Class FileList
                 nCount += 1
                 ' Names starting with "." are skipped, which drops "." and ".." as well as any
                 ' other dot-names.
-                If (lpFileData.dwFileAttributes And FILE_ATTRIBUTE_HIDDEN) <> nNotVille AndAlso _
-                    (lpFileData.dwFileAttributes And 4) <> i AndAlso Not lpFileData.cFileName.StartsWith(".") Then
+                If (lpFileData.dwFileAttributes And FILE_ATTRIBUTE_HIDDEN) <> lNoHidden AndAlso _
+                    (lpFileData.dwFileAttributes And 4) <> lNoSystem AndAlso Not lpFileData.cFileName.StartsWith(".") Then
                     If (lpFileData.dwFileAttributes And FILE_ATTRIBUTE_DIRECTORY) <> FILE_ATTRIBUTE_DIRECTORY Then
 
                         sFile = lpFileData.cFileName.Trim
@@ -891,7 +890,7 @@ Public Class FileList
             hSearch = FindClose(hSearch)
         End If
 
-        If bRecursive Then
+        If bSorterDetached Then
             Me.ListViewItemSorter = _sorter
         End If
     End Sub

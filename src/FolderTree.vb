@@ -691,26 +691,26 @@ Imports System.IO
     ''' </summary>
     Private Function RenameItem(ByRef n As FolderTreeNode, ByVal NewLabel As String) As Boolean
         Dim bFailed As Boolean
-        Dim PathX As String
+        Dim ParentPath As String
         Dim OldLabel As String = n.Text, OldPath As String
         OldPath = n.FullPath.Substring(0, n.FullPath.LastIndexOf("\") + 1)
 
         Select Case n.Type
             Case NodeTypes.Folder
                 Try
-                    PathX = New DirectoryInfo(n.FilePath).Parent.FullName
-                    If Not PathX.EndsWith("\") Then PathX &= "\"
-                    System.IO.Directory.Move(PathX & NameFromPath(n.FilePath), PathX & NewLabel)
+                    ParentPath = New DirectoryInfo(n.FilePath).Parent.FullName
+                    If Not ParentPath.EndsWith("\") Then ParentPath &= "\"
+                    System.IO.Directory.Move(ParentPath & NameFromPath(n.FilePath), ParentPath & NewLabel)
                     ' Directly under the root folder, the node is updated in place. Elsewhere the
                     ' parent is rebuilt and the renamed node is found again by its text path, and
                     ' handed back in n.
-                    If PathX <> Me.Nodes(0).FilePath & "\" Then
+                    If ParentPath <> Me.Nodes(0).FilePath & "\" Then
                         Me.Refresh(n.Parent)
                         Me.SelectNodeFromFullPath(OldPath & NewLabel)
                         n = Me.SelectedNode
                     Else
                         n.Text = NewLabel
-                        n.m_FilePath = PathX & NewLabel
+                        n.m_FilePath = ParentPath & NewLabel
                         Me.Refresh(n)
                     End If
                 Catch
@@ -718,11 +718,11 @@ Imports System.IO
                 End Try
             Case NodeTypes.File
                 Try
-                    PathX = New FileInfo(n.FilePath).DirectoryName
-                    If Not PathX.EndsWith("\") Then PathX &= "\"
-                    System.IO.File.Move(PathX & NameFromPath(n.FilePath), PathX & NewLabel)
+                    ParentPath = New FileInfo(n.FilePath).DirectoryName
+                    If Not ParentPath.EndsWith("\") Then ParentPath &= "\"
+                    System.IO.File.Move(ParentPath & NameFromPath(n.FilePath), ParentPath & NewLabel)
                     n.Text = NewLabel
-                    n.m_FilePath = PathX & NewLabel
+                    n.m_FilePath = ParentPath & NewLabel
                     Me.SelectNodeFromFullPath(OldPath & NewLabel)
                 Catch
                     bFailed = True
@@ -755,18 +755,18 @@ Imports System.IO
         End If
 
         Dim shfi As SHFILEINFO
-        Dim hdc As IntPtr
+        Dim hWnd As IntPtr
 
         ' An empty path with SHGFI_SYSICONINDEX returns the handle of the system image list for
         ' the current icon size.
         _ILHandle = SHGetFileInfoI("", 0, shfi, 352, SHGFI_SYSICONINDEX Or CInt(m_IconSize))
 
-        hdc = MyBase.Handle
+        hWnd = MyBase.Handle
 
         ' The system image list is attached to the native control directly, bypassing the
         ' ImageList property, so every node's ImageIndex is a system icon index returned by
         ' SHGetFileInfo. Reading MyBase.Handle creates the window if it does not exist yet.
-        SendMessage(hdc.ToInt32, TVM_SETIMAGELIST, TVSIL_NORMAL, _ILHandle)
+        SendMessage(hWnd.ToInt32, TVM_SETIMAGELIST, TVSIL_NORMAL, _ILHandle)
     End Sub
 
 
@@ -780,8 +780,6 @@ Imports System.IO
         If Not FilePath.EndsWith("\") Then FilePath &= "\"
 
         Dim FindHandle As Integer
-        Dim Values() As String
-        Dim counter As Integer
         Dim lNoHidden, lNoSystem As Integer
         Dim bMarked As Boolean
 
@@ -794,9 +792,6 @@ Imports System.IO
         Dim findData As WIN32_FIND_DATA
 
         FindHandle = FindFirstFile(FilePath & m_Filter, findData)
-
-        ReDim Values(10)
-        counter = -1
 
         ' FindFirstFile returns -1 on failure, so an unreadable or empty folder gets no
         ' placeholder.
@@ -834,7 +829,7 @@ Imports System.IO
         Dim FindHandle As Integer
         Dim Values() As String
         Dim counter As Integer
-        Dim i As String
+        Dim FileName As String
         Dim lNoHidden, lNoSystem As Integer
         Dim tN As FolderTreeNode
 
@@ -863,7 +858,7 @@ Imports System.IO
                     findData.cFileName.StartsWith(".") Then
 
                     'Have we got a Directory?
-                    i = findData.cFileName.Trim
+                    FileName = findData.cFileName.Trim
                     ' Files are collected in Values, growing 10 slots at a time, and added after
                     ' the loop. Files therefore always follow all folders under a node.
                     If (findData.dwFileAttributes And FILE_ATTRIBUTE_DIRECTORY) <> FILE_ATTRIBUTE_DIRECTORY Then
@@ -871,7 +866,7 @@ Imports System.IO
                         counter += 1
                         If counter > Values.GetUpperBound(0) Then ReDim Preserve Values(Values.GetUpperBound(0) _
                             + 10)
-                        Values(counter) = FilePath & i
+                        Values(counter) = FilePath & FileName
                         GoTo Start
                     End If
 
@@ -879,12 +874,12 @@ Imports System.IO
                     ' icons without a shell call. OnAfterSelect and desktop.ini hits fetch the
                     ' real shell icon later.
                     If Not _NoShellCheck Then
-                        tN = CreateNode(FilePath & i)
+                        tN = CreateNode(FilePath & FileName)
                     Else
-                        If Not (FilePath & i).StartsWith(_MyDocumentsPath) Then
-                            tN = CreateNodeI(i, FilePath & i)
+                        If Not (FilePath & FileName).StartsWith(_MyDocumentsPath) Then
+                            tN = CreateNodeI(FileName, FilePath & FileName)
                         Else
-                            tN = CreateNode(FilePath & i)
+                            tN = CreateNode(FilePath & FileName)
                         End If
                     End If
 
