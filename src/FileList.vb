@@ -134,7 +134,6 @@ Public Class FileList
         If Not _CCTL60 Then
             ir = SendMessage(Me.Handle.ToInt32, LVM_GETHEADER, 0, 0)
             ir1 = SendMessage(ir, HDM_SETIMAGELIST, 3, il1.Handle.ToInt32)
-            ir1 = SendMessage(ir, HDM_SETIMAGELIST, 3, il1.Handle.ToInt32)
         End If
     End Sub
 
@@ -149,7 +148,6 @@ Public Class FileList
         ' retreive the handle... by accessing something in modGen
         _FolderIconIndex = GetFolderIconIndex(False)
 
-        GetFolderIconIndex(False)
         components = New System.ComponentModel.Container()
         Dim resources As System.Resources.ResourceManager = New System.Resources.ResourceManager(GetType(FileList))
 
