@@ -11,5 +11,5 @@ ln -s "$folder" "$run/C:"
 cd "$run"
 set -- env LD_PRELOAD="$root/stubs/libwinstub.so" LD_LIBRARY_PATH="$root/stubs" \
     mono "$root/examples/bin/Debug/net48/ZenvaRoWinFileSystemControls.Example.exe"
-if [ -z "$DISPLAY" ]; then set -- xvfb-run -a "$@"; fi
+if [ -z "$DISPLAY" ]; then set -- xvfb-run -a -s -noreset "$@"; fi
 exec "$@"
