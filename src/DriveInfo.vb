@@ -54,7 +54,6 @@ Public Class DriveInfo
   Default Public ReadOnly Property Item(ByVal DriveLetter As Char) As Drive
     Get
       Dim D As Drive
-      Dim Result As Drive
       Dim i As Integer
       Dim Count As Integer = InnerList.Count
 
@@ -73,8 +72,8 @@ Public Class DriveInfo
         End If
       Next
 
-      ' Result is never assigned, so Nothing comes back when no drive has the letter.
-      Return Result
+      ' Nothing comes back when no drive has the letter.
+      Return Nothing
     End Get
   End Property
 

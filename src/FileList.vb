@@ -565,11 +565,10 @@ Public Class FileList
     <System.ComponentModel.Browsable(False)> _
     Public ReadOnly Property SelectedItem() As FileListItem
         Get
-            Dim fi As FileListItem
             If MyBase.SelectedItems.Count > 0 Then
                 Return DirectCast(MyBase.SelectedItems(0), FileListItem)
             End If
-            Return fi
+            Return Nothing
         End Get
     End Property
 

@@ -229,15 +229,14 @@ Imports System.IO
     Public ReadOnly Property SelectedDrive() As DriveInfo.Drive
         Get
             Dim SelNode As FolderTreeNode = CType(MyBase.SelectedNode, FolderTreeNode)
-            Dim DefValue As DriveInfo.Drive
 
             ' Only folder and drive nodes, where the type is 2 or above, map to a drive, using the
-            ' first character of FilePath. Other types return an unassigned value.
+            ' first character of FilePath. Other types return Nothing.
             If SelNode.Type = NodeTypes.Folder _
                 Or SelNode.Type >= NodeTypes.DriveRemovable Then
                 Return (Drives(SelNode.FilePath.Chars(0)))
             Else
-                Return (DefValue) ' Return Nothing for Drive
+                Return Nothing
             End If
         End Get
     End Property
@@ -456,7 +455,6 @@ Imports System.IO
     Public Function SelectNodeFromFilePath(ByVal FilePath As String) As Boolean
         Dim tn, PrNode As System.Windows.Forms.TreeNode
         Dim PathParts() As String
-        Dim Result As Boolean
         Dim PN As String
         Dim RootDir As Integer
         Dim i As Integer
@@ -539,14 +537,13 @@ Imports System.IO
             MyBase.EndUpdate()
             Return True
         End If
-        Return Result
+        Return False
     End Function
 
     Public Function SelectNodeFromFullPath(ByVal FullPath As String) As Boolean
 
         Dim tn, PrNode As System.Windows.Forms.TreeNode
         Dim PathParts() As String
-        Dim Result As Boolean
         Dim PN As String
         Dim i As Integer
 
@@ -598,7 +595,7 @@ Imports System.IO
             MyBase.EndUpdate()
             Return True
         End If
-        Return Result
+        Return False
 
     End Function
 
@@ -613,14 +610,13 @@ Imports System.IO
     End Function
 
     Public Sub UpdateFolderTree()
-        Dim f2d As String = Me.m_RootFolder.ToLower
         Dim tN, Drives, Papa As FolderTreeNode
         Dim dr As DriveInfo.Drive
         Dim DInfo As DirectoryInfo
         Dim cn As FolderTreeNode
 
         MyBase.Nodes.Clear()
-        Select Case f2d
+        Select Case Me.m_RootFolder.ToLower
             Case "desktop"
                 'Create the desktop in the tree
                 Papa = CreateNode(CSIDLs.CSIDL_DESKTOP, NodeTypes.Folder)
