@@ -108,32 +108,29 @@ Public Class FileList
     ''' window handle if it does not exist yet.
     ''' </summary>
     Private Sub SetSystemImageLists()
-        Dim ir, ir1 As Integer
-        Dim r As Integer = 0
-        Dim r1 As Integer = 0
+        Dim hHeader As Integer
+        Dim hSmallList As Integer = 0
+        Dim hLargeList As Integer = 0
         Dim sfi As SHFILEINFO
 
-        Dim sFilePath As String
-        sFilePath = ""
         ' With SHGFI_SYSICONINDEX and an empty path, the return value is the system image list
         ' handle. SHGFI_SMALLICON asks for the small list.
-        r = SHGetFileInfo(sFilePath, 0, sfi, 352, SHGFI_SYSICONINDEX Or SHGFI_SMALLICON)
+        hSmallList = SHGetFileInfo("", 0, sfi, 352, SHGFI_SYSICONINDEX Or SHGFI_SMALLICON)
 
         ' ListView 
-        sFilePath = ""
-        r1 = SHGetFileInfo(sFilePath, 0, sfi, 352, SHGFI_SYSICONINDEX)
+        hLargeList = SHGetFileInfo("", 0, sfi, 352, SHGFI_SYSICONINDEX)
 
         ' Set the small image list to have small icons
-        SendMessage(Me.Handle.ToInt32, LVM_SETIMAGELIST, LVSIL_SMALL, r)
+        SendMessage(Me.Handle.ToInt32, LVM_SETIMAGELIST, LVSIL_SMALL, hSmallList)
 
         ' Set the large image list to have large icons
-        SendMessage(Me.Handle.ToInt32, LVM_SETIMAGELIST, LVSIL_NORMAL, r1)
+        SendMessage(Me.Handle.ToInt32, LVM_SETIMAGELIST, LVSIL_NORMAL, hLargeList)
 
         ' Before version 6 the sort glyphs come from il1 through the header's image list. From
         ' version 6 on, ShowHeaderIcon uses the header's own sort-arrow flags.
         If Not _CCTL60 Then
-            ir = SendMessage(Me.Handle.ToInt32, LVM_GETHEADER, 0, 0)
-            ir1 = SendMessage(ir, HDM_SETIMAGELIST, 3, il1.Handle.ToInt32)
+            hHeader = SendMessage(Me.Handle.ToInt32, LVM_GETHEADER, 0, 0)
+            SendMessage(hHeader, HDM_SETIMAGELIST, 3, il1.Handle.ToInt32)
         End If
     End Sub
 
