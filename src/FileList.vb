@@ -146,7 +146,6 @@ Public Class FileList
         _FolderIconIndex = GetFolderIconIndex(False)
 
         components = New System.ComponentModel.Container()
-        Dim resources As System.Resources.ResourceManager = New System.Resources.ResourceManager(GetType(FileList))
 
         ColumnHeader1 = New FileListColumnHeader()
         ColumnHeader2 = New FileListColumnHeader(FileListColumnHeader.ColumnTypes.NumberBased)
@@ -922,9 +921,7 @@ Public Class FileList
             If fi.ImageIndex <= 0 Then
 
 
-                Dim s As String
-                s = fi.FullName & vbNullChar
-                SHGetFileInfo(s, 0, sfi, 352, m_flags)
+                SHGetFileInfo(fi.FullName & vbNullChar, 0, sfi, 352, m_flags)
                 If fi.Text <> sfi.szDisplayName AndAlso fi.Text <> ".." AndAlso Not sfi.szDisplayName.Trim = "" Then
                     fi.Text = sfi.szDisplayName
                 End If
