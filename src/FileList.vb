@@ -752,7 +752,7 @@ Public Class FileList
         Dim hSearch As Integer = FindFirstFile(sEnum & "*.*", lpFileData)
         Dim nCount As Integer
         Dim sDateTime As String
-        Dim bIsFile As Boolean
+        Dim bIncluded As Boolean
         If Me._ShowFolders AndAlso _ShowParentFolderShortcut Then
             If Not _Speed Then
                 fi = New FileListItem("..", sEnum, "", FileListItem.ItemTypes.FolderUp, _FolderIconIndex)
@@ -780,7 +780,7 @@ Public Class FileList
         Dim sFileType As String
         Dim sFile As String
         Dim iIconIndex As Integer
-        bIsFile = True
+        bIncluded = True
         _VisibleCount = GetVisibleCount()
 
         If hSearch > 0 Then
@@ -796,10 +796,10 @@ Public Class FileList
 
 
                         If _FilterOn Then
-                            bIsFile = IsFileIncluded(sFile)
+                            bIncluded = IsFileIncluded(sFile)
                         End If
 
-                        If bIsFile Then
+                        If bIncluded Then
                             If Not _Speed Then
                                 sFileType = ""
                             Else
