@@ -57,7 +57,8 @@ Public Class FileList
     Private _Excluded() As String
 
     ''' <summary>
-    ''' The same flags CreateItem builds, but without the m_IconSize bit.
+    ''' The shell lookups for an item: icon index, display name and type name. CreateItem adds
+    ''' the m_IconSize bit.
     ''' </summary>
     Private Const m_flags As Integer = SHGFI_SYSICONINDEX Or SHGFI_DISPLAYNAME Or SHGFI_TYPENAME
     Private m_IncludeSystemFolders As Boolean = True
@@ -214,7 +215,7 @@ Public Class FileList
 
     Public Function CreateItem(ByVal FullFileName As String, ByVal sFileSize As String, ByVal sModifiedDate As String, ByVal eType As FileListItem.ItemTypes) As FileListItem
         ' Create the FileListIteml
-        Dim nFlags As Integer = SHGFI_SYSICONINDEX Or m_IconSize Or SHGFI_DISPLAYNAME Or SHGFI_TYPENAME
+        Dim nFlags As Integer = m_flags Or m_IconSize
 
         Dim sFileName As String
         ' Text after the last backslash, used only when the shell gives no display name. For
@@ -252,7 +253,7 @@ Public Class FileList
     ''' </summary>
     Public Function CreateItem(ByVal ItemText As String, ByVal FullFileName As String, ByVal sFileSize As String, ByVal sModifiedDate As String, ByVal eType As FileListItem.ItemTypes) As FileListItem
         ' Create the FileListIteml
-        Dim nFlags As Integer = SHGFI_SYSICONINDEX Or m_IconSize Or SHGFI_DISPLAYNAME Or SHGFI_TYPENAME
+        Dim nFlags As Integer = m_flags Or m_IconSize
 
         Dim sfi As SHFILEINFO
 
